@@ -49,6 +49,7 @@ Public Class Service
         '
         'obj_Timer
         '
+        Me.obj_Timer.AutoReset = False
         Me.obj_Timer.Enabled = True
         Me.obj_Timer.Interval = 10
         '

@@ -1,0 +1,63 @@
+Imports System.IO
+Imports Xunit
+
+<Collection("Servers")>
+Public Class SqlTests
+    Private ReadOnly Servers As Servers
+
+    Public Sub New(servers As Servers)
+        Me.Servers = servers
+    End Sub
+
+    <Fact>
+    Public Sub StatementsQueriesAndProceduresRunOnTheServer()
+        Dim sql As New Library._Sql
+        sql.ExecuteSql("CREATE TABLE Dealers (DealerCode VARCHAR(10), Name VARCHAR(50), Rank INT)")
+        Servers.Query("INSERT INTO Dealers VALUES (@p0, @p1, @p2), (@p3, @p4, @p5)", "D1", "North", 1, "D2", "South", 2)
+        Assert.Equal(2L, sql.ExecuteSql("UPDATE Dealers SET Rank = Rank + 10"))
+
+        Dim ds As DataSet = sql.ReturnDataset("SELECT DealerCode, Name, Rank FROM Dealers ORDER BY DealerCode")
+        Assert.Equal(2L, sql.RecordCount)
+        Assert.Equal("DealerCode,Name,Rank", sql.GetColumns(ds))
+        Dim rows() As String = Nothing
+        Assert.True(sql.FillArrayWithDataset(ds, rows, "|"))
+        Assert.Equal({"D1|North|11", "D2|South|12"}, rows)
+
+        sql.ExecuteSql("CREATE PROCEDURE stp_test_RankDealer @DealerCode VARCHAR(10), @Rank INT AS UPDATE Dealers SET Rank = @Rank WHERE DealerCode = @DealerCode; RETURN 7")
+        Dim parameters() As Library._Sql.StoredProcedureParameters = {
+            New Library._Sql.StoredProcedureParameters With {.spName = "@DealerCode", .spType = SqlDbType.VarChar, .spValue = "D2"},
+            New Library._Sql.StoredProcedureParameters With {.spName = "@Rank", .spType = SqlDbType.Int, .spValue = 30}}
+        Assert.Equal(7, sql.ExecuteSqlWithReturn("stp_test_RankDealer", parameters))
+        Assert.Equal("30", sql.GetField("Dealers", "Rank", "DealerCode = 'D2'"))
+
+        Assert.Equal(1L, sql.UpdateField("Dealers", "Name", "East", "DealerCode = 'D2'"))
+        Assert.Equal(1L, sql.UpdateRecords("Dealers", "Name,Rank", "West,40", "DealerCode = 'D1'"))
+        Assert.Equal({"D1|West|40", "D2|East|30"}.ToList(),
+                     sql.ReturnDataset("SELECT DealerCode || '|' || Name || '|' || Rank FROM Dealers ORDER BY DealerCode").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()).ToList())
+        Assert.Equal(1L, sql.DeleteRecords("Dealers", "Rank > 35"))
+        Assert.Equal(1, Servers.Query("SELECT COUNT(*) FROM Dealers")(0))
+        Assert.True(sql.IsSqlServerAvailable("127.0.0.1"))
+        Assert.False(sql.IsError)
+    End Sub
+
+    <Fact>
+    Public Sub ReturnDatasetFromSPPassesItsParameters()
+        Servers.Query("DELETE FROM Leads")
+        Servers.Query("INSERT INTO Leads VALUES (@p0, @p1, @p2, NULL, 3), (@p3, @p1, @p4, @p5, 4)", "s1", Now, "a@example.com", "s2", "b@example.com", "D9")
+        Dim sql As New Library._Sql
+        Dim ds As DataSet = sql.ReturnDatasetFromSP("stp_echk_FindRecsForBadEmail", {New Library._Sql.StoredProcedureParameters With {.spName = "@Status", .spType = SqlDbType.Int, .spValue = 4}})
+        Assert.Equal(1L, sql.RecordCount)
+        Assert.Equal({"s2", "b@example.com", "D9"}, {ds.Tables(0).Rows(0)(0), ds.Tables(0).Rows(0)(2), ds.Tables(0).Rows(0)(3)})
+    End Sub
+
+    <Fact>
+    Public Sub ABadStatementSetsTheServersError()
+        Dim sql As New Library._Sql
+        Assert.Equal(-1L, sql.ExecuteSql("UPDATE NoSuchTable SET x = 1"))
+        Assert.True(sql.IsError)
+        Assert.Contains("no such table: NoSuchTable", sql.ErrorMessage)
+        Assert.Null(sql.ReturnDataset("SELECT FROM"))
+        Assert.Equal(-1L, sql.RecordCount)
+        Assert.Contains("syntax error", sql.ErrorMessage)
+    End Sub
+End Class
