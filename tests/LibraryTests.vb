@@ -61,3 +61,83 @@ Public Class SqlTests
         Assert.Contains("syntax error", sql.ErrorMessage)
     End Sub
 End Class
+
+Public Class FilesTests
+    Private ReadOnly Folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "zendetec-" & Guid.NewGuid().ToString("N"))).FullName
+
+    <Fact>
+    Public Sub FilesAreAppendedReadCopiedAndDeleted()
+        Dim files As New Library._Files
+        Dim a As String = Path.Combine(Folder, "a.txt")
+        Dim b As String = Path.Combine(Folder, "b.log")
+        Assert.True(files.AppendToFile("one", a))
+        Assert.True(files.AppendToFile("two", a))
+        Assert.Equal("one" & Environment.NewLine & "two" & Environment.NewLine, files.ReadFile(a))
+        Assert.Equal({"one", "two", ""}, files.ReadFileToArray(a, Environment.NewLine))
+        Assert.True(files.CopyFile(a, b))
+        Assert.True(files.FileExists(b))
+        Assert.Equal(New FileInfo(a).Length, files.GetFileDetails(b))
+        Assert.Equal(".log", files.GetFileDetails(b, Library._Files.__FileDetails.Extension))
+        Assert.Equal(Folder, files.GetFileDetails(b, Library._Files.__FileDetails.Path))
+        Assert.True(files.DeleteFile(a))
+        Assert.False(files.FileExists(a))
+        File.WriteAllText(Path.Combine(Folder, "c.LOG"), "")
+        File.WriteAllText(Path.Combine(Folder, "d.txt"), "")
+        Assert.True(files.DeleteFiles(Folder, "log"))
+        Assert.Equal({"d.txt"}, Directory.GetFiles(Folder).Select(Function(f) Path.GetFileName(f)))
+        Assert.True(files.DeleteFiles(Folder))
+        Assert.Empty(Directory.GetFiles(Folder))
+        Assert.False(files.IsError)
+    End Sub
+
+    <Fact>
+    Public Sub AMissingFileSetsIsError()
+        Dim files As New Library._Files
+        Dim missing As String = Path.Combine(Folder, "missing.txt")
+        Assert.Null(files.ReadFile(missing))
+        Assert.True(files.IsError)
+        Assert.Contains("missing.txt", files.ErrorMessage)
+        Assert.False(files.CopyFile(missing, Path.Combine(Folder, "copy.txt")))
+        Assert.True(files.IsError)
+    End Sub
+End Class
+
+<Collection("Servers")>
+Public Class EmailTests
+    Private ReadOnly Servers As Servers
+
+    Public Sub New(servers As Servers)
+        Me.Servers = servers
+    End Sub
+
+    <Fact>
+    Public Sub AMessageWithBccAndAttachmentReachesTheServer()
+        Dim attachment As String = Path.Combine(Servers.Folder, "leads.csv")
+        File.WriteAllText(attachment, "1001,D1")
+        Assert.True(New Library._Email().SendEmail("from@example.com", "to@example.com", "Leads report", "See the file.", "bcc@example.com", Library._Email.__Format.Text, attachment))
+        Dim mail As String = Servers.Mails().Single(Function(m) m.Contains("Subject: Leads report"))
+        Assert.Contains("X-RcptTo: to@example.com, bcc@example.com", mail)
+        Assert.Contains("leads.csv", mail)
+    End Sub
+
+    <Fact>
+    Public Sub AMissingSubjectIsRefused()
+        Dim email As New Library._Email
+        Assert.False(email.SendEmail("from@example.com", "to@example.com", "", "No subject."))
+        Assert.True(email.IsError)
+        Assert.Equal("Missing 'subject' field", email.ErrorMessage)
+    End Sub
+End Class
+
+Public Class EventLogTests
+    <Fact>
+    Public Sub AnEntryLandsInTheLogWithItsType()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "zendetec-" & Guid.NewGuid().ToString("N"))
+        Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & folder)
+        Assert.True(New Library._EventLog().WriteEventLog("ZendeTecTest", "A warning", EventLogEntryType.Warning))
+        Dim entry As String = File.ReadAllText(Directory.GetFiles(Path.Combine(folder, "ZendeTecTest"), "*.log").Single())
+        Assert.Contains("EntryType: 2", entry)
+        Assert.Contains("A warning", entry)
+        Directory.Delete(folder, True)
+    End Sub
+End Class

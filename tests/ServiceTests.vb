@@ -84,15 +84,14 @@ Public Class ServiceTests
     <Fact>
     Public Sub ALeadWithNoEmailAddressIsMarkedBadAndTheDevelopersAreMailed()
         Queue("3001", 5, Nothing)
-        Dim mailsBefore As Integer = Servers.Mails().Count
 
-        RunService(Function() Servers.Mails().Count > mailsBefore)
+        RunService(Function() Servers.Mails().Any(Function(m) m.Contains("Transid=3001")))
 
         Assert.Equal(4, Status("3001"))
         Dim failure As String = Entries().Single(Function(e) e.Contains("Customer email address is empty or null"))
         Assert.Contains("EntryType: 1", failure)
         Assert.Contains("Transid=3001", failure)
-        Dim mail As String = Servers.Mails().Last()
+        Dim mail As String = Servers.Mails().Single(Function(m) m.Contains("Transid=3001"))
         Assert.Contains("Subject: EmailChecker Error", mail)
         Assert.Contains("X-RcptTo: " & ConfigurationManager.AppSettings("EmailTo"), mail)
         Assert.Contains("Lead has been marked as invalid", mail)
