@@ -3,12 +3,6 @@ Imports Xunit
 
 <Collection("Servers")>
 Public Class SqlTests
-    Private ReadOnly Servers As Servers
-
-    Public Sub New(servers As Servers)
-        Me.Servers = servers
-    End Sub
-
     <Fact>
     Public Sub StatementsQueriesAndProceduresRunOnTheServer()
         Dim sql As New Library._Sql
