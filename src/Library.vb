@@ -130,7 +130,7 @@ Public Class Library
 
                 'Make sure the connection string was built correctly
                 iTemp = aTemp.Length
-                If iTemp >= 4 Then
+                If iTemp >= 3 Then
                     bReturn = True
                 End If
                 If bReturn = False Then
@@ -373,8 +373,8 @@ Public Class Library
                     cmd.CommandTimeout = pTimeout
 
                     'Add parameters if used
+                    Dim oParameter As SqlParameter
                     If pParameters Is Nothing = False Then
-                        Dim oParameter As SqlParameter
                         For i As Integer = LBound(pParameters) To UBound(pParameters)
                             oParameter = New SqlParameter
                             oParameter.SqlDbType = pParameters(i).spType
@@ -383,13 +383,13 @@ Public Class Library
                             oParameter.ParameterName = pParameters(i).spName
                             cmd.Parameters.Add(oParameter)
                         Next
-                        oParameter = New SqlParameter
-                        oParameter.SqlDbType = SqlDbType.Int
-                        oParameter.Direction = ParameterDirection.ReturnValue
-                        oParameter.ParameterName = "rC"
-                        cmd.Parameters.Add(oParameter)
-                        oParameter = Nothing
                     End If
+                    oParameter = New SqlParameter
+                    oParameter.SqlDbType = SqlDbType.Int
+                    oParameter.Direction = ParameterDirection.ReturnValue
+                    oParameter.ParameterName = "rC"
+                    cmd.Parameters.Add(oParameter)
+                    oParameter = Nothing
 
                     'Execute (the return value is available once the reader is closed)
                     cmd.ExecuteReader().Close()
@@ -472,7 +472,7 @@ Public Class Library
                     ReDim Preserve pArray(iRows)
                     sTemp = ""
                     For iCol As Byte = 0 To (pDataset.Tables(0).Columns.Count) - 1
-                        sTemp &= Trim(dtRow(iCol)) & pSeparator
+                        sTemp &= Trim(If(IsDBNull(dtRow(iCol)), "", dtRow(iCol))) & pSeparator
                     Next
                     sTemp = Mid(sTemp, 1, sTemp.Length - 1)
                     pArray(iRows) = sTemp
@@ -523,7 +523,7 @@ Public Class Library
                 'Create sql statement
                 sHeader = ""
                 sSort = ""
-                sSortField = ""
+                sSortField = "[" & pOrderBy & "]"
                 If pSortOrder = __SortOrder.Ascending Then
                     sSort = " ASC"
                 Else
@@ -558,6 +558,7 @@ Public Class Library
                 oleCsvDa = New OleDbDataAdapter(sHeader, oleCsvCn)
                 dsDataset = New DataSet("CSVFiles")
                 oleCsvDa.Fill(dsDataset, pFilename)
+                oleCsvCn.Close()
                 oleCsvCn = Nothing
                 oleCsvDa = Nothing
                 Return dsDataset
@@ -568,6 +569,7 @@ Public Class Library
                 SetError(ex.Message)
                 Return Nothing
             Finally
+                If oleCsvCn IsNot Nothing Then oleCsvCn.Close()
                 Try
                     dsDataset.Dispose()
                 Catch ex As SqlException
@@ -690,7 +692,7 @@ Public Class Library
                     'Return
                     If dsDataset.Tables(0).Rows.Count > 0 Then
                         lRecordCount = dsDataset.Tables(0).Rows.Count
-                        oReturn = Trim(dsDataset.Tables(0).Rows(0).Item(pField))
+                        oReturn = Trim(If(IsDBNull(dsDataset.Tables(0).Rows(0).Item(pField)), "", dsDataset.Tables(0).Rows(0).Item(pField)))
                         Return oReturn
                     Else
                         Return Nothing
@@ -785,6 +787,7 @@ Public Class Library
                 SetError(ex.Message)
                 Return False
             Finally
+                RemotePaper.Close()
                 RemotePaper = Nothing
                 IpAddressOfSqlServer = Nothing
                 IpHost = Nothing
@@ -1323,6 +1326,7 @@ Public Class Library
                 SetError(ex.Message)
                 Return False
             Finally
+                oMessage.Dispose()
                 oMessage = Nothing
                 oClient = Nothing
             End Try
@@ -1402,11 +1406,11 @@ Public Class Library
 
             'Initialize
             ClearError()
-            fsFileStream = File.Open(pFilename, FileMode.Append, FileAccess.Write)
-            swStreamWriter = New StreamWriter(fsFileStream)
 
             'Functions
             Try
+                fsFileStream = File.Open(pFilename, FileMode.Append, FileAccess.Write)
+                swStreamWriter = New StreamWriter(fsFileStream)
                 'Append the line of text
                 swStreamWriter.WriteLine(pText)
 
@@ -1685,9 +1689,9 @@ Public Class Library
 
             'Initialize
             ClearError()
-            fsFileStream = File.Open(pFilename, FileMode.Open, FileAccess.Read)
-            srStreamReader = New StreamReader(fsFileStream)
             Try
+                fsFileStream = File.Open(pFilename, FileMode.Open, FileAccess.Read)
+                srStreamReader = New StreamReader(fsFileStream)
                 'Read from beginning of file and return
                 sReadText = srStreamReader.ReadToEnd
                 aryData = Split(sReadText, pEOLCharacter)
@@ -1733,6 +1737,7 @@ Public Class Library
 
                 'Write the entry to the log
                 oEventLog.WriteEntry(pMessage, pType)
+                oEventLog.Dispose()
                 Return True
             Catch ex As Exception
                 Return False

@@ -62,6 +62,8 @@ Public Class Service
 
 #End Region
 
+    Private bln_Stopped As Boolean
+
     Protected Overrides Sub OnStart(ByVal args() As String)
 
         Try
@@ -79,6 +81,7 @@ Public Class Service
     End Sub
 
     Protected Overrides Sub OnStop()
+        bln_Stopped = True
         obj_Timer.Stop()
         Call sub_WriteEventLog("EmailChecker has stopped", EventLogEntryType.SuccessAudit)
     End Sub
@@ -86,12 +89,12 @@ Public Class Service
     Private Sub obj_Timer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles obj_Timer.Elapsed
         Try
             ' Disabling the timer while working stops a slow run from overlapping the next Elapsed
-            ' event. Finally turns it back on even if the work throws.
+            ' event. Finally turns it back on even if the work throws, unless the service has stopped.
             obj_Timer.Enabled = False  ' Disable subsequent events.
             Call sub_WriteEventLog("EmailChecker awoke...", EventLogEntryType.SuccessAudit)
             sub_CheckForBadEmails()
         Finally
-            obj_Timer.Enabled = True   ' Re-enable subsequent events
+            obj_Timer.Enabled = Not bln_Stopped   ' Re-enable subsequent events
         End Try
     End Sub
 
@@ -374,12 +377,11 @@ Public Class Service
             str_ErrorMessage = ""
             str_DiagnosticCode = ""
             If InStr(1, strContents.ToLower, "diagnostic-code:", CompareMethod.Binary) > 0 Then
-                ' 16 is the length of "diagnostic-code:", so extraction starts just past it. If no
-                ' CRLF follows, int_End is 0, Mid gets a negative length and the catch below
-                ' handles it.
+                ' 16 is the length of "diagnostic-code:", so extraction starts just past it and
+                ' runs to the end of its line (LF or CRLF), or to the end of the text.
                 int_Start = InStr(1, strContents.ToLower, "diagnostic-code:", CompareMethod.Binary) + 16
-                int_End = InStr(int_Start, strContents, vbCrLf)
-                str_DiagnosticCode = Mid(strContents, int_Start, int_End - int_Start)
+                int_End = InStr(int_Start, strContents & vbLf, vbLf)
+                str_DiagnosticCode = Mid(strContents, int_Start, int_End - int_Start).TrimEnd(Chr(13))
             End If
 
             ' First match wins. The six phrases before "mailbox not found" set mailbox-full, so
@@ -439,7 +441,7 @@ Public Class Service
                 If int_Index > 0 Then
                     'Found the beginning location of the search string
                     'Now locate where the transID ends
-                    int_IndexEnd = strContents.IndexOf(EndString)
+                    int_IndexEnd = strContents.IndexOf(EndString, int_Index)
                     If int_IndexEnd > int_Index Then
                         ' Example: marker at 100 and end at 120 gives 20 characters from the
                         ' marker. The marker is then removed and the rest trimmed.

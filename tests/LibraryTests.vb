@@ -16,6 +16,8 @@ Public Class SqlTests
         Dim rows() As String = Nothing
         Assert.True(sql.FillArrayWithDataset(ds, rows, "|"))
         Assert.Equal({"D1|North|11", "D2|South|12"}, rows)
+        Assert.True(sql.FillArrayWithDataset(sql.ReturnDataset("SELECT 'D3', NULL"), rows, "|"))
+        Assert.Equal({"D3|"}, rows)
 
         sql.ExecuteSql("CREATE PROCEDURE stp_test_RankDealer @DealerCode VARCHAR(10), @Rank INT AS UPDATE Dealers SET Rank = @Rank WHERE DealerCode = @DealerCode; RETURN 7")
         Dim parameters() As Library._Sql.StoredProcedureParameters = {
@@ -23,6 +25,8 @@ Public Class SqlTests
             New Library._Sql.StoredProcedureParameters With {.spName = "@Rank", .spType = SqlDbType.Int, .spValue = 30}}
         Assert.Equal(7, sql.ExecuteSqlWithReturn("stp_test_RankDealer", parameters))
         Assert.Equal("30", sql.GetField("Dealers", "Rank", "DealerCode = 'D2'"))
+        sql.ExecuteSql("CREATE PROCEDURE stp_test_Answer AS RETURN 42")
+        Assert.Equal(42, sql.ExecuteSqlWithReturn("stp_test_Answer", Nothing, CommandType.StoredProcedure))
 
         Assert.Equal(1L, sql.UpdateField("Dealers", "Name", "East", "DealerCode = 'D2'"))
         Assert.Equal(1L, sql.UpdateRecords("Dealers", "Name,Rank", "West,40", "DealerCode = 'D1'"))
@@ -30,6 +34,8 @@ Public Class SqlTests
                      sql.ReturnDataset("SELECT DealerCode || '|' || Name || '|' || Rank FROM Dealers ORDER BY DealerCode").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()).ToList())
         Assert.Equal(1L, sql.DeleteRecords("Dealers", "Rank > 35"))
         Assert.Equal(1, Servers.Query("SELECT COUNT(*) FROM Dealers")(0))
+        Servers.Query("UPDATE Dealers SET Name = NULL")
+        Assert.Equal("", sql.GetField("Dealers", "Name", "DealerCode = 'D2'"))
         Assert.True(sql.IsSqlServerAvailable("127.0.0.1"))
         Assert.False(sql.IsError)
     End Sub
@@ -92,6 +98,10 @@ Public Class FilesTests
         Assert.True(files.IsError)
         Assert.Contains("missing.txt", files.ErrorMessage)
         Assert.False(files.CopyFile(missing, Path.Combine(Folder, "copy.txt")))
+        Assert.True(files.IsError)
+        Assert.Null(files.ReadFileToArray(missing, vbLf))
+        Assert.Contains("missing.txt", files.ErrorMessage)
+        Assert.False(files.AppendToFile("one", Path.Combine(Folder, "missing", "a.txt")))
         Assert.True(files.IsError)
     End Sub
 End Class

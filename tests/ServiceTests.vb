@@ -62,7 +62,9 @@ Public Class ServiceTests
         Queue("2002", 5, "full@example.com")
         Queue("2003", 45, "good@example.com")
         Queue("2004", 1, "young@example.com")
-        Bounce("bounced.eml", "Diagnostic-Code: smtp; 550 mailbox not found" & vbCrLf & "TransID: 2001 [END]")
+        Queue("2005", 5, "unix@example.com")
+        Bounce("bounced.eml", "Your message [END] was not delivered." & vbCrLf & "Diagnostic-Code: smtp; 550 mailbox not found" & vbCrLf & "TransID: 2001 [END]")
+        File.WriteAllText(Path.Combine(BadEmail, "unix.eml"), "Diagnostic-Code: smtp; 550 user unknown" & vbLf & "TransID: 2005 [END]" & vbLf)
         Bounce("full.eml", "The user's mailbox full." & vbCrLf & "TransID: 2002 [END]")
         Bounce("delayed.eml", "Delivery to this address has been delayed." & vbCrLf & "TransID: 2004 [END]")
         Bounce("repository.bad", "To: repository@store.example" & vbCrLf & "TransID: 2003 [END]")
@@ -73,9 +75,10 @@ Public Class ServiceTests
 
         RunService(Function() Entries().Any(Function(e) e.Contains("Good Email Address")))
 
-        Assert.Equal({4, 3, 5, 3}, {Status("2001"), Status("2002"), Status("2003"), Status("2004")})
+        Assert.Equal({4, 3, 5, 3, 4}, {Status("2001"), Status("2002"), Status("2003"), Status("2004"), Status("2005")})
         Assert.Equal({"full.eml"}, Directory.GetFiles(BadEmail).Select(Function(f) Path.GetFileName(f)))
-        Dim bad As String = Entries().Single(Function(e) e.Contains("bad e-mail Address"))
+        Assert.DoesNotContain(Entries(), Function(e) e.Contains("EntryType: 1"))
+        Dim bad As String = Entries().Single(Function(e) e.Contains("bounced@example.com bad e-mail Address"))
         Assert.Contains("EntryType: 2", bad)
         Assert.Contains("bounced@example.com bad e-mail Address" & vbCr & vbLf & "TransID=2001  DealerCode=D2001", bad)
         Assert.Contains("TransIDs: -2003", Entries().Single(Function(e) e.Contains("Good Email Address")))
