@@ -100,7 +100,6 @@ Public Class Library
             Dim bReturn As Boolean      'return code
             Dim iTemp As Byte           'integer for counter
             Dim sConnName As String     'connection string from the config file
-            Dim sTemp As String         'string for the connection string
             '------------------------------------------------------------------------------------------------------------------------------------------------
             'Functions
 
@@ -291,8 +290,7 @@ Public Class Library
                     End If
 
                     'Execute
-                    Dim lTemp As Long = cmd.ExecuteNonQuery
-                    lReturn = lTemp
+                    lReturn = cmd.ExecuteNonQuery
 
                     'Return
                     Return lReturn
@@ -395,8 +393,7 @@ Public Class Library
                     cmd.ExecuteReader().Close()
 
                     'Determine the return value
-                    Dim oTemp As Object = cmd.Parameters("rC").Value
-                    oReturn = oTemp
+                    oReturn = cmd.Parameters("rC").Value
 
                     'Return
                     Return oReturn
@@ -508,7 +505,6 @@ Public Class Library
             Dim oleCsvDa As OleDbDataAdapter        'data adapter for csv
             Dim oleCsvCn As OleDbConnection         'connection for csv
             Dim sCsvConn As String                  'connection string for csv
-            Dim sCsvSql As String                   'sql statement
             Dim sSort As String                     'sort
             Dim sSortField As String                'sort field
             Dim sHeader As String                   'header
@@ -769,7 +765,7 @@ Public Class Library
             'Declarations
             Dim IpAddressOfSqlServer As Net.IPAddress
             Dim IpHost As New IPHostEntry
-            Dim RemotePaper As New System.Net.Sockets.TcpClient
+            Dim SqlServerClient As New System.Net.Sockets.TcpClient
             '------------------------------------------------------------------------------------------------------------------------------------------------
             ClearError()
 
@@ -780,15 +776,15 @@ Public Class Library
                 IpAddressOfSqlServer = IpHost.AddressList(0)
 
                 'Connect to sql server at port 1433
-                RemotePaper.Connect(IpAddressOfSqlServer, 1433)
-                RemotePaper.Close()
+                SqlServerClient.Connect(IpAddressOfSqlServer, 1433)
+                SqlServerClient.Close()
                 Return True
             Catch ex As Exception
                 SetError(ex.Message)
                 Return False
             Finally
-                RemotePaper.Close()
-                RemotePaper = Nothing
+                SqlServerClient.Close()
+                SqlServerClient = Nothing
                 IpAddressOfSqlServer = Nothing
                 IpHost = Nothing
             End Try
@@ -1302,7 +1298,7 @@ Public Class Library
                     If pBcc.Length > 0 Then .Bcc.Add(New MailAddress(pBcc))
                     .Subject = pSubject
                     .Body = pMessage
-                    .IsBodyHtml = CBool(pFormat = __Format.HTML)
+                    .IsBodyHtml = (pFormat = __Format.HTML)
                     If pAttachFile.Length > 0 Then
                         Dim oFiles As New _Files
                         If oFiles.FileExists(pAttachFile) = True Then
@@ -1569,8 +1565,7 @@ Public Class Library
             ClearError()
             Try
                 'Check if the file exists and return result
-                Dim bReturn As Boolean = System.IO.File.Exists(pFilename)
-                Return bReturn
+                Return System.IO.File.Exists(pFilename)
             Catch ex As System.IO.FileNotFoundException
                 SetError(ex.Message)
                 Return False
@@ -1650,16 +1645,14 @@ Public Class Library
             Try
                 'Initialize
                 Dim sReadText As String
-                Dim sReturn As String
 
                 'Read from beginning of file and return
                 sReadText = srStreamReader.ReadToEnd
-                sReturn = sReadText
                 srStreamReader.Close()
                 fsFileStream.Close()
                 fsFileStream = Nothing
                 srStreamReader = Nothing
-                Return sReturn
+                Return sReadText
             Catch ex As System.IO.IOException
                 SetError(ex.Message)
                 Return Nothing
