@@ -70,9 +70,9 @@ Public Class Service
             Call sub_WriteEventLog("EmailChecker has started", EventLogEntryType.SuccessAudit)
             ' Implicit string-to-Long conversion. If TimerInMinutes is missing or not numeric, the
             ' exception is logged and the timer keeps its 10 ms designer interval.
-            Dim ObjTimerInMinutes As Long = System.Configuration.ConfigurationManager.AppSettings("TimerInMinutes")
+            Dim TimerInMinutes As Long = System.Configuration.ConfigurationManager.AppSettings("TimerInMinutes")
             'Service timer execution in minutes
-            obj_Timer.Interval = (ObjTimerInMinutes * 60000)
+            obj_Timer.Interval = (TimerInMinutes * 60000)
             obj_Timer.Start()
         Catch ex As Exception
             Call sub_WriteEventLog(ex.Message, EventLogEntryType.Error)
@@ -104,8 +104,7 @@ Public Class Service
     ''' other lead is left for the next tick.
     ''' </summary>
     Private Sub sub_CheckForBadEmails()
-        Dim Obj_Sql As New Library._Sql
-        Dim obj_File As New Library._Files
+        Dim obj_Sql As New Library._Sql
         Dim obj_Email As New Library._Email
         Dim objDS As New DataSet()
         Dim strMessage(), strRowValues() As String
@@ -142,23 +141,23 @@ Public Class Service
             'Execute the SQL statement to Check for Bad Email Adresses
             '------------------------------------------
             SQL = "stp_echk_FindRecsForBadEmail" & " 3"
-            objDS = Obj_Sql.ReturnDataset(SQL, 120)
+            objDS = obj_Sql.ReturnDataset(SQL, 120)
 
             ' With no records the method exits here, so folder cleanup runs only when at least one
             ' record came back.
-            If Obj_Sql.RecordCount < 1 Then
+            If obj_Sql.RecordCount < 1 Then
                 Call sub_WriteEventLog("EmailChecker ends execution: no records found.", EventLogEntryType.SuccessAudit)
                 Exit Sub
             Else
                 If System.Configuration.ConfigurationManager.AppSettings("Debug") = "Y" Then
-                    Call sub_WriteEventLog("sub_CheckForBadEmails -> Retrieved records - " & Obj_Sql.RecordCount.ToString, EventLogEntryType.Information)
+                    Call sub_WriteEventLog("sub_CheckForBadEmails -> Retrieved records - " & obj_Sql.RecordCount.ToString, EventLogEntryType.Information)
                 End If
                 ' Each element is one row with its columns joined by "|". Indexes 0 to 3 below
                 ' depend on that column order, and a "|" inside a value shifts them.
-                Obj_Sql.FillArrayWithDataset(objDS, strMessage, _
+                obj_Sql.FillArrayWithDataset(objDS, strMessage, _
                    "|")
-                If Obj_Sql.IsError Then
-                    Throw New Exception(Obj_Sql.ErrorMessage)
+                If obj_Sql.IsError Then
+                    Throw New Exception(obj_Sql.ErrorMessage)
                 End If
 
                 '----------------------------------------------------------------
@@ -209,7 +208,7 @@ Public Class Service
                         Try
                             ' Doubling single quotes keeps the ID inside the SQL string literal.
                             SQL = "stp_echk_UpdateRecsForBadEmail '" & MW_TransID.Replace("'", "''") & "'"
-                            Dim RowsAffected As Integer = Obj_Sql.ExecuteSql(SQL, Nothing, CommandType.Text, 120)
+                            obj_Sql.ExecuteSql(SQL, Nothing, CommandType.Text, 120)
 
                             Call sub_WriteEventLog(EmailAddress & " bad e-mail Address" & Chr(13) & Chr(10) & "TransID=" & MW_TransID & "  DealerCode=" & DealerCode, EventLogEntryType.Warning)
 
@@ -235,7 +234,7 @@ Public Class Service
 
                             Try
                                 SQL = "stp_echk_UpdateRecsForGoodEmail '" & MW_TransID.Replace("'", "''") & "'"
-                                Dim RowsAffected As Integer = Obj_Sql.ExecuteSql(SQL, Nothing, CommandType.Text, 120)
+                                obj_Sql.ExecuteSql(SQL, Nothing, CommandType.Text, 120)
 
                                 ' Builds "-id1-id2" so one summary entry lists every lead marked
                                 ' good.
@@ -265,7 +264,7 @@ Public Class Service
             ' below are skipped and the exception leaves the method.
             If Not String.IsNullOrEmpty(MW_TransID) Then
                 Dim SQL As String = "stp_echk_UpdateRecsForBadEmail '" & MW_TransID.Replace("'", "''") & "'"
-                Dim RowsAffected As Integer = Obj_Sql.ExecuteSql(SQL, Nothing, CommandType.Text, 120)
+                obj_Sql.ExecuteSql(SQL, Nothing, CommandType.Text, 120)
 
             End If
 
@@ -275,8 +274,7 @@ Public Class Service
                 "sub_CheckForBadEmails() Error!" & Chr(13) & Chr(10) & "Transid=" & MW_TransID & Chr(13) & Chr(10) & _
                 ex.Message & Chr(13) & Chr(10) & "Lead has been marked as invalid. Please check", EmailBCCAddress, Library._Email.__Format.Text, "", "")
         Finally
-            Obj_Sql = Nothing
-            obj_File = Nothing
+            obj_Sql = Nothing
             obj_Email = Nothing
             objDS = Nothing
         End Try
@@ -294,8 +292,7 @@ Public Class Service
         Dim EmailToDevelopers As String = System.Configuration.ConfigurationManager.AppSettings("EmailTo")
         Dim EmailBCCAddress As String = System.Configuration.ConfigurationManager.AppSettings("EmailBCC")
         Dim str_Status As String
-        Dim dte_ModifiedDate, txtnow As DateTime
-        Dim myHours As Integer
+        Dim dte_CreatedDate As DateTime
         Try
             If System.Configuration.ConfigurationManager.AppSettings("Debug") = "Y" Then
                 Call sub_WriteEventLog("sub_CleanBadEmailFolder -> Start", EventLogEntryType.Information)
@@ -307,13 +304,11 @@ Public Class Service
 
             If FileList.Length > 0 Then
                 For Each file As IO.FileInfo In FileList
-                    dte_ModifiedDate = file.CreationTime()
-                    txtnow = Now()
-                    myHours = DateDiff(DateInterval.Hour, txtnow, dte_ModifiedDate)
+                    dte_CreatedDate = file.CreationTime()
                     ' ToUpper makes the extension check case-insensitive.
                     If file.Extension.ToUpper <> ".BAD" And file.Extension.ToUpper <> ".EML" Then
                         file.Delete()
-                    ElseIf DateDiff(DateInterval.Minute, dte_ModifiedDate, Now()) > 60 Then
+                    ElseIf DateDiff(DateInterval.Minute, dte_CreatedDate, Now()) > 60 Then
                         file.Delete()
                     Else
                         ' A literal passed ByRef goes through a temporary, so the mailbox-full
@@ -351,7 +346,7 @@ Public Class Service
         Dim int_Index, int_IndexEnd, ctr As Integer
         Dim strArray() As String
         Dim EndString As String
-        Dim strContents, strContentsOrg, str_ErrorMessage, str_Temp, str_RetrurnTransID, str_DiagnosticCode As String
+        Dim strContents, strContentsOrg, str_ErrorMessage, str_Temp, str_ReturnTransID, str_DiagnosticCode As String
         Dim int_Start, int_End As Integer
 
         Try
@@ -445,9 +440,9 @@ Public Class Service
                     If int_IndexEnd > int_Index Then
                         ' Example: marker at 100 and end at 120 gives 20 characters from the
                         ' marker. The marker is then removed and the rest trimmed.
-                        str_RetrurnTransID = Mid(strContents.ToLower, int_Index + 1, int_IndexEnd - int_Index)
-                        str_RetrurnTransID = Replace(str_RetrurnTransID, strArray(ctr).ToLower, "").Trim
-                        Return str_RetrurnTransID
+                        str_ReturnTransID = Mid(strContents.ToLower, int_Index + 1, int_IndexEnd - int_Index)
+                        str_ReturnTransID = Replace(str_ReturnTransID, strArray(ctr).ToLower, "").Trim
+                        Return str_ReturnTransID
                     End If
                 End If
             Next
@@ -470,12 +465,11 @@ Public Class Service
     End Function
 
     ''' <summary>
-    ''' The parameter shares the enum's name and shadows it here. Enum values widen to Integer, and
-    ''' the log name comes from config.
+    ''' Writes the message to the event log that EventLogName names in config.
     ''' </summary>
-    Private Sub sub_WriteEventLog(ByVal message As String, ByVal EventLogEntryType As Integer)
+    Private Sub sub_WriteEventLog(ByVal message As String, ByVal entryType As EventLogEntryType)
         Dim obj_EventLog As New Library._EventLog
-        obj_EventLog.WriteEventLog(System.Configuration.ConfigurationManager.AppSettings("EventLogName"), message, EventLogEntryType)
+        obj_EventLog.WriteEventLog(System.Configuration.ConfigurationManager.AppSettings("EventLogName"), message, entryType)
         obj_EventLog = Nothing
 
     End Sub
