@@ -5,9 +5,9 @@ Imports System.Net.Sockets
 Imports Xunit
 
 ''' <summary>
-''' Starts what the jobs talk to, once for every test in the "Servers" collection: the SQL Server
-''' stand-in on a new database made from src/ZendeTec.sql, and Debian's aiosmtpd keeping each message
-''' it receives under Mail/new. Both listen where src/App.config points.
+''' Starts what the service and its library talk to, once for every test in the "Servers"
+''' collection: the SQL Server stand-in on a new database made from src/ZendeTec.sql, and Debian's
+''' aiosmtpd keeping each message it receives under Mail/new. Both listen where src/App.config points.
 ''' </summary>
 Public Class Servers
     Implements IDisposable

@@ -103,13 +103,13 @@ Public Class ServiceTests
     <Fact>
     Public Sub InstallutilInstallsAndUninstallsTheService()
         Dim folder As String = Path.Combine(Servers.Root, "src", "bin", Servers.Configuration, "net48")
-        For Each step_ As String() In {New String() {"ZendeTec.exe", "OnCommitted"}, New String() {"/u ZendeTec.exe", "OnAfterUninstall"}}
-            Dim info As New ProcessStartInfo("mono", "/usr/lib/mono/4.5/installutil.exe " & step_(0)) With {.UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = folder}
+        For Each command As String() In {New String() {"ZendeTec.exe", "OnCommitted"}, New String() {"/u ZendeTec.exe", "OnAfterUninstall"}}
+            Dim info As New ProcessStartInfo("mono", "/usr/lib/mono/4.5/installutil.exe " & command(0)) With {.UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = folder}
             Using installutil As Process = Process.Start(info)
                 Dim output As String = installutil.StandardOutput.ReadToEnd()
                 installutil.WaitForExit()
                 Assert.Equal(0, installutil.ExitCode)
-                Assert.Contains(step_(1), output)
+                Assert.Contains(command(1), output)
             End Using
         Next
     End Sub
