@@ -554,8 +554,6 @@ Public Class Library
                 oleCsvDa = New OleDbDataAdapter(sHeader, oleCsvCn)
                 dsDataset = New DataSet("CSVFiles")
                 oleCsvDa.Fill(dsDataset, pFilename)
-                oleCsvCn.Close()
-                oleCsvCn = Nothing
                 oleCsvDa = Nothing
                 Return dsDataset
             Catch ex As SqlException
@@ -777,7 +775,6 @@ Public Class Library
 
                 'Connect to sql server at port 1433
                 SqlServerClient.Connect(IpAddressOfSqlServer, 1433)
-                SqlServerClient.Close()
                 Return True
             Catch ex As Exception
                 SetError(ex.Message)
